@@ -389,4 +389,143 @@ Partial Public Class frmSophosUpdate
         SU.LastSUVersionCheck = Now.Date
     End Sub
 
+    Private Sub frmSophosUpdate_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        If AlreadyRunning() Then
+            Me.Hide()
+            Me.Close()
+            Exit Sub
+        End If
+        InitializeNotifyicon()
+        mnuCheckAtStartup.Checked = SU.CheckAtStartup
+        mnuCheckAtConnect.Checked = SU.CheckAtConnect
+        mnuCheckEveryHour.Checked = SU.CheckEveryHour
+        mnuRunSystrayAtStartup.Checked = SU.RunSystrayAtStartup
+        mnuPopupAtStartUp.Checked = SU.PopupAtStartUp
+        mnuSystemTrayInfo.Checked = SU.SystemTrayInfo
+        mnuEnableInterChkRestart.Checked = SU.EnableInterChkRestart
+        mnuEnableInterChkRestart.Visible = Not SU.IsNT
+        ' The window waits out of sight until hdlSettings shows it.
+        frmLeft = Me.Left
+        Me.Left = -10000
+        If SU.PopupAtStartUp Then hdlSettings(Me, Nothing)
+        tmrGui_refresh.Enabled = True
+    End Sub
+
+    Private Sub btnUpdate_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
+        ' The service runs the update when it sees the trigger.
+        If bUseService Then
+            SU.IsTriggered = True
+        Else
+            StartUpdate()
+        End If
+    End Sub
+
+    Private Sub StartUpdate()
+        If (Not thrUpdate Is Nothing AndAlso thrUpdate.IsAlive) Or SU.Busy Then Exit Sub
+        thrUpdate = New Thread(AddressOf SU.UpdateIDEs)
+        thrUpdate.Start()
+    End Sub
+
+    Private Sub tmrGui_refresh_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrGui_refresh.Tick
+        ' The first ticks let the program settle before it looks for the service and checks.
+        If bInitializing Then
+            iInitializing = iInitializing - 1
+            If iInitializing <= 0 Then
+                bInitializing = False
+                bUseService = SU.ServiceStatus = ServiceProcess.ServiceControllerStatus.Running
+                sLastIP = SU.IPAddress
+                iMinTrig = Now.Minute
+                iPrevMin = Now.Minute
+                iPrevUnits = Now.Hour
+                If SU.CheckAtStartup And Not bUseService Then StartUpdate()
+            End If
+        End If
+
+        lVersion.Text = SU.SophosVersion
+        lLastUpdate.Text = IIf(SU.LastUpdate = New Date(0), "Never", SU.LastUpdate)
+        lLastSuccesfulUpdate.Text = IIf(SU.LastSuccessfulUpdate = New Date(0), "Never", SU.LastSuccessfulUpdate)
+        lTotalIDEs.Text = SU.TotalIDEs
+        lNewIDEs.Text = SU.NewIDEs
+        lUpdatedIDEs.Text = SU.UpdatedIDEs
+        lStatus.Text = SU.LastStatus
+        lStatusText.Text = SU.LastEventlogTitle & vbCrLf & SU.LastEventlogMessage
+        lServiceStatus.Text = IIf(bUseService, "Service active", "Service not active")
+        Dim sNewVersion As String = ""
+        If IsNewerVersion(SU.LatestSophosUpdateVersion) Then sNewVersion = "Sophos Update " & SU.LatestSophosUpdateVersion & " is available at the support site."
+        If lNewVersion.Text <> sNewVersion Then
+            lNewVersion.Text = sNewVersion
+            lNewVersion.Links.Clear()
+            If sNewVersion <> "" Then lNewVersion.Links.Add(0, sNewVersion.Length, "http://www.support.example/sophosupdate")
+        End If
+
+        Dim bBusy As Boolean = SU.Busy
+        btnUpdate.Enabled = Not bBusy
+        If bBusy Then
+            niNotifyIcon.Icon = IIf(niNotifyIcon.Icon Is mBusyIcon, mSearchIcon2, mBusyIcon)
+        ElseIf SU.UseNotConnectedIcon Then
+            niNotifyIcon.Icon = mNotConnectedIcon
+        ElseIf SU.UseAlertIcon Then
+            niNotifyIcon.Icon = mAlertIcon
+        Else
+            niNotifyIcon.Icon = mSearchIcon
+        End If
+        niNotifyIcon.Text = Microsoft.VisualBasic.Left("Sophos Update: " & SU.LastStatus, MaxTooltipLen)
+
+        ' A balloon for each new event.
+        Dim iNewMessage As Integer = SU.NewMessage
+        If iNewMessage <> SU.MessageRead Then
+            SU.MessageRead = iNewMessage
+            If SU.SystemTrayInfo Then
+                Select Case SU.LastEventlogMessageType
+                    Case EventLogEntryType.Error
+                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Error)
+                    Case EventLogEntryType.Warning
+                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Warning)
+                    Case Else
+                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Info)
+                End Select
+            End If
+        End If
+
+        If bInitializing Then Exit Sub
+        ' Sophos Update's own version, once a day.
+        If dLastSUVersionCheck <> Now.Date And SU.LastSUVersionCheck <> Now.Date Then
+            dLastSUVersionCheck = Now.Date
+            thrVersionCheck2 = New Thread(AddressOf DoSUVersionCheck)
+            thrVersionCheck2.Start()
+        End If
+        ' Without the service, the checks below are the program's own.
+        If bUseService Then Exit Sub
+
+        ' Just connected to the network.
+        Dim sIP As String = SU.IPAddress
+        If sIP <> sLastIP Then
+            sLastIP = sIP
+            If SU.CheckAtConnect And sIP <> "127.0.0.1" Then StartUpdate()
+        End If
+
+        ' Every hour at minute iMinTrig.
+        iMin = Now.Minute
+        iUnits = Now.Hour
+        If SU.CheckEveryHour And iMin = iMinTrig And (iMin <> iPrevMin Or iUnits <> iPrevUnits) Then StartUpdate()
+        iPrevMin = iMin
+        iPrevUnits = iUnits
+
+        ' A newer Sophos version, once a day.
+        If dLastVersionCheck <> Now.Date And SU.LastVersionCheck <> Now.Date Then
+            dLastVersionCheck = Now.Date
+            thrVersionCheck = New Thread(AddressOf SU.DoVersionCheck)
+            thrVersionCheck.Start()
+        End If
+    End Sub
+
+    ' Is sVersion newer than this program's version?
+    Private Function IsNewerVersion(ByVal sVersion As String) As Boolean
+        Try
+            Return New Version(sVersion.TrimEnd(CChar("."))) > New Version(Application.ProductVersion)
+        Catch
+            Return False
+        End Try
+    End Function
+
 End Class

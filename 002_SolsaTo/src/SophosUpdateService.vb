@@ -73,11 +73,15 @@ Partial Public Class SophosUpdateService
         SU.Busy = False
         SU.LastStatus = "Service started."
         sLastIP = SU.IPAddress
-        SU.AppRoot = Application.ExecutablePath
-        ' Keeps everything up to and including the last backslash, e.g. "C:\Svc\app.exe" becomes
-        ' "C:\Svc\". With no backslash the result is "", which the next line turns into "\".
-        SU.AppRoot = SU.AppRoot.Substring(0, SU.AppRoot.LastIndexOf("\") + 1)
+        SU.AppRoot = GetType(SophosUpdateService).Assembly.Location
+        ' Keeps everything up to and including the last backslash (or this system's separator), e.g.
+        ' "C:\Svc\app.exe" becomes "C:\Svc\". With none the result is "", which the next line turns
+        ' into "\".
+        SU.AppRoot = SU.AppRoot.Substring(0, Math.Max(SU.AppRoot.LastIndexOf("\"), SU.AppRoot.LastIndexOf(IO.Path.DirectorySeparatorChar)) + 1)
         If Not SU.AppRoot.EndsWith("\") Then SU.AppRoot &= "\"
+        iMinTrig = Now.Minute
+        iPrevMin = Now.Minute
+        iPrevUnits = Now.Hour
         ' This update can begin before the trigger timer is enabled.
         If SU.CheckAtStartup Then StartUpdate()
         tmrCheckTrigger.Interval = 1000
@@ -102,5 +106,35 @@ Partial Public Class SophosUpdateService
             SU.Busy = False
         End If
 
+    End Sub
+
+    Private Shared Sub StartUpdate()
+        If (Not thrUpdate Is Nothing AndAlso thrUpdate.IsAlive) Or SU.Busy Then Exit Sub
+        thrUpdate = New Thread(AddressOf SU.UpdateIDEs)
+        thrUpdate.Start()
+    End Sub
+
+    Private Shared Sub tmrCheckTrigger_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrCheckTrigger.Elapsed
+        ' The GUI's Update now.
+        If SU.IsTriggered Then StartUpdate()
+
+        ' Just connected to the network.
+        Dim sIP As String = SU.IPAddress
+        If sIP <> sLastIP Then
+            sLastIP = sIP
+            If SU.CheckAtConnect And sIP <> "127.0.0.1" Then StartUpdate()
+        End If
+
+        ' Every hour at minute iMinTrig.
+        If SU.CheckEveryHour And Now.Minute = iMinTrig And (Now.Minute <> iPrevMin Or Now.Hour <> iPrevUnits) Then StartUpdate()
+        iPrevMin = Now.Minute
+        iPrevUnits = Now.Hour
+
+        ' A newer Sophos version, once a day.
+        If dLastVersionCheck <> Now.Date Then
+            dLastVersionCheck = Now.Date
+            thrVersionCheck = New Thread(AddressOf SU.DoVersionCheck)
+            thrVersionCheck.Start()
+        End If
     End Sub
 End Class

@@ -364,9 +364,15 @@ Public Class SophosUpdate
     End Property
 
 
+    ' Runs UpdateIDEs on a thread of its own, so the window keeps refreshing meanwhile.
+    Public Sub DoAsync()
+        Dim thrUpdate As New Thread(AddressOf UpdateIDEs)
+        thrUpdate.Start()
+    End Sub
+
     Sub New()
         sAppRoot = Application.ExecutablePath
-        sAppRoot = sAppRoot.Substring(0, sAppRoot.LastIndexOf("\") + 1)
+        sAppRoot = sAppRoot.Substring(0, Math.Max(sAppRoot.LastIndexOf("\"), sAppRoot.LastIndexOf(Path.DirectorySeparatorChar)) + 1)
         If Not sAppRoot.EndsWith("\") Then sAppRoot += "\"
         iLastUpdatedIDEs = 0
         iLastNewIDEs = 0

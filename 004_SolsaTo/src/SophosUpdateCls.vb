@@ -393,7 +393,7 @@ Public Class SophosUpdateCls
 
         StatusCheck.WaitOne()
         RegSophosControl = Registry.LocalMachine.CreateSubKey("SOFTWARE\SolsaTo\SophosUpdate")
-        If Not RegSophosControl.GetValue("Busy", 0) Then
+        If Not CBool(RegSophosControl.GetValue("Busy", 0)) Then
             RegSophosControl.SetValue("Busy", 1)
         Else
             b = True
@@ -1055,7 +1055,7 @@ Public Class SophosUpdateCls
             sAssDir = AssemblyDir
         Else
             sAssDir = System.Windows.Forms.Application.ExecutablePath
-            sAssDir = Left(sAssDir, sAssDir.LastIndexOf("\"))
+            sAssDir = Left(sAssDir, Math.Max(sAssDir.LastIndexOf("\"), sAssDir.LastIndexOf(IO.Path.DirectorySeparatorChar)))
         End If
         AppRoot = sAssDir & "\"
         ' Get gui directory
