@@ -20,7 +20,9 @@ Public Class Machine
 
     Public Sub New()
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\SolsaTo", False)
-        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Sophos", False)
+        ' Not installed: removed as the antivirus stand-in removes it, past Mono's registry cache.
+        Dim sSophosKey As String = Path.Combine(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), "LocalMachine", "software", "sophos")
+        If Directory.Exists(sSophosKey) Then Directory.Delete(sSophosKey, True)
         Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\SolsaTo", False)
         ' The daily version checks wait minutes before they start: today's are done.
         Dim SU As New SolsaTo.SophosUpdateCls(BinDir)

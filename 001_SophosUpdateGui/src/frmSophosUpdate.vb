@@ -390,6 +390,8 @@ Partial Public Class frmSophosUpdate
     End Sub
 
     Private Sub frmSophosUpdate_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Mono raises Load again each time ShowInTaskbar makes the window's handle anew.
+        If Not niNotifyIcon Is Nothing Then Exit Sub
         If AlreadyRunning() Then
             Me.Hide()
             Me.Close()
