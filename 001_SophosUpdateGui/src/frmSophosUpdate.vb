@@ -478,14 +478,14 @@ Partial Public Class frmSophosUpdate
         If iNewMessage <> SU.MessageRead Then
             SU.MessageRead = iNewMessage
             If SU.SystemTrayInfo Then
+                Dim tiIcon As ToolTipIcon = ToolTipIcon.Info
                 Select Case SU.LastEventlogMessageType
                     Case EventLogEntryType.Error
-                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Error)
+                        tiIcon = ToolTipIcon.Error
                     Case EventLogEntryType.Warning
-                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Warning)
-                    Case Else
-                        niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, ToolTipIcon.Info)
+                        tiIcon = ToolTipIcon.Warning
                 End Select
+                niNotifyIcon.ShowBalloonTip(10000, SU.LastEventlogTitle, SU.LastEventlogMessage, tiIcon)
             End If
         End If
 
