@@ -406,10 +406,10 @@ Partial Public Class frmSophosUpdate
         mnuSystemTrayInfo.Checked = SU.SystemTrayInfo
         mnuEnableInterChkRestart.Checked = SU.EnableInterChkRestart
         mnuEnableInterChkRestart.Visible = Not SU.IsNT
-        ' The window waits out of sight until hdlSettings shows it.
+        ' The window waits out of sight until hdlSettings shows it, once Load has ended.
         frmLeft = Me.Left
         Me.Left = -10000
-        If SU.PopupAtStartUp Then hdlSettings(Me, Nothing)
+        If SU.PopupAtStartUp Then BeginInvoke(New EventHandler(AddressOf hdlSettings), Me, Nothing)
         tmrGui_refresh.Enabled = True
     End Sub
 
