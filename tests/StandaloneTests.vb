@@ -35,6 +35,7 @@ Public Class StandaloneTests
         M.PublishZip("downloads/ide/372_ides.zip", ("new.ide", #1/1/2021#), ("newer.ide", #1/1/2021#), ("older.ide", #1/1/2019#))
         Dim SU As SophosUpdate.SophosUpdate = UpdateAsync()
         Assert.Equal("Update successful. The update will be effective the next time this computer is restarted!", SU.LastStatus)
+        Assert.Equal(372, SU.SophosVersion)
         Assert.Equal({1, 1, 3}, {SU.NewIDEs, SU.UpdatedIDEs, SU.TotalIDEs})
         Assert.Equal("newer.ide", File.ReadAllText(M.Sav("newer.ide")))
         Assert.Equal("old", File.ReadAllText(M.Sav("older.ide")))

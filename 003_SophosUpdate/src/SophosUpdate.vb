@@ -335,7 +335,7 @@ Public Class SophosUpdate
                     End If
 
                     .Close()
-                    Return CInt(sTMP)
+                    Return CInt(sSophosVersion)
                 End With
 
             End If
