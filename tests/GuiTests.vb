@@ -89,6 +89,11 @@ Public Class GuiTests
     End Sub
 
     <Fact>
+    Public Sub TheSupportPageOpensInTheBrowser()
+        Start().Menu.MenuItems(2).MenuItems(1).PerformClick()
+    End Sub
+
+    <Fact>
     Public Sub ANewEventShowsOneBalloon()
         Dim f As frmSophosUpdate = Start()
         Dim niIcon As Object = Machine.Field(GetType(frmSophosUpdate), "_niNotifyIcon").GetValue(f)
