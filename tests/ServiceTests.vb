@@ -15,7 +15,11 @@ Public Class ServiceTests
         M.PublishZip("downloads/ide/372_ides.zip", ("one.ide", Now))
     End Sub
 
+    ' OnStop aborts the update thread wherever it is. Under Mono an abort inside a registry read or
+    ' write leaves the key's values.xml open for good, and every later write to it fails: a test's
+    ' update ends first.
     Public Sub Dispose() Implements IDisposable.Dispose
+        If UpdateThread() IsNot Nothing Then UpdateThread().Join(60000)
         Drive("OnStop")
         M.Dispose()
     End Sub
@@ -23,6 +27,10 @@ Public Class ServiceTests
     Private Sub Drive(ByVal sName As String, ByVal ParamArray args() As Object)
         GetType(SophosUpdateService).GetMethod(sName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Service, args)
     End Sub
+
+    Private Shared Function UpdateThread() As Threading.Thread
+        Return CType(Machine.Field(GetType(SophosUpdateService), "thrUpdate").GetValue(Nothing), Threading.Thread)
+    End Function
 
     <Fact>
     Public Sub StartChecksForUpdates()
@@ -45,6 +53,8 @@ Public Class ServiceTests
     Public Sub StopEndsARunningUpdate()
         Drive("OnStart", New Object() {New String() {}})
         Assert.True(Machine.WaitFor(Function() SU.LastStatus = "Update initiated.", 10), SU.LastStatus)
+        ' Stopped in the wait that follows, not inside a registry write (see Dispose).
+        Assert.True(Machine.WaitFor(Function() (UpdateThread().ThreadState And Threading.ThreadState.WaitSleepJoin) <> 0, 5))
         Drive("OnStop")
         Assert.False(SU.Busy)
         Assert.False(File.Exists(M.Sav("one.ide")))
