@@ -45,6 +45,11 @@ Public Class StandaloneTests
     <Fact>
     Public Sub DoAsyncWithoutTheAntivirus()
         Assert.Equal("Sophos Anti-Virus was not installed", UpdateAsync().LastStatus)
+        ' Its key without a version number.
+        M.Antivirus("95", "")
+        Dim SU As SophosUpdate.SophosUpdate = Updater()
+        SU.UpdateIDEs()
+        Assert.Equal("Sophos Anti-Virus was not installed", SU.LastStatus)
     End Sub
 
     <Fact>

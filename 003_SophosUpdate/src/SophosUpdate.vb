@@ -103,9 +103,9 @@ Public Class SophosUpdate
 
         Dim rkPkey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\SolsaTo\SophosUpdate")
         With rkPkey
-            If (iLastUpdatedIDEs) Then .SetValue("LastUpdatedIDEs", iLastUpdatedIDEs)
-            If (iLastTotalIDEs) Then .SetValue("LastTotalIDEs", iLastTotalIDEs)
-            If (iLastNewIDEs) Then .SetValue("LastNewIDSs", iLastNewIDEs)
+            .SetValue("LastUpdatedIDEs", iLastUpdatedIDEs)
+            .SetValue("LastTotalIDEs", iLastTotalIDEs)
+            .SetValue("LastNewIDSs", iLastNewIDEs)
             If sLastStatus <> "Unknown" Then .SetValue("LastStatus", sLastStatus)
             If dLastUpdate <> Nothing Then .SetValue("LastUpdate", dLastUpdate)
             If dLastSuccessfulUpdate <> Nothing Then .SetValue("LastSuccesfulUpdate", dLastSuccessfulUpdate)
@@ -248,45 +248,46 @@ Public Class SophosUpdate
                     If (iLastNewIDEs > 0 Or iLastUpdatedIDEs > 0) Then
                         dLastSuccessfulUpdate = dLastUpdate
                         If bIsNT Then
-                            Dim tmpSWSrv As New ServiceController("SWEEPSRV.SYS")
-                            If tmpSWSrv.Status = ServiceControllerStatus.Running Then
-                                sLastStatus = "Update successful. Stopping Sophos Service..."
-                                Try
-                                    tmpSWSrv.Stop()
-                                    tmpSWSrv.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 30))
-                                Catch
-                                    sLastStatus = "Update successful. WARNING Sophos Could not be stopped!"
-                                    StatusCheck.WaitOne()
-                                    bBusy = False
-                                    StatusCheck.ReleaseMutex()
-                                    dLastSuccessfulUpdate = dLastUpdate
-                                    SetRegstatus()
-                                    Exit Sub
-                                End Try
+                            Using tmpSWSrv As New ServiceController("SWEEPSRV.SYS")
+                                If tmpSWSrv.Status = ServiceControllerStatus.Running Then
+                                    sLastStatus = "Update successful. Stopping Sophos Service..."
+                                    Try
+                                        tmpSWSrv.Stop()
+                                        tmpSWSrv.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 30))
+                                    Catch
+                                        sLastStatus = "Update successful. WARNING Sophos Could not be stopped!"
+                                        StatusCheck.WaitOne()
+                                        bBusy = False
+                                        StatusCheck.ReleaseMutex()
+                                        dLastSuccessfulUpdate = dLastUpdate
+                                        SetRegstatus()
+                                        Exit Sub
+                                    End Try
 
-                                Try
-                                    sLastStatus = "Update successful. Restarting Sophos Service"
-                                    tmpSWSrv.Start()
-                                    tmpSWSrv.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 0, 30))
-                                    sLastStatus = "Update successful."
-                                Catch
-                                    sLastStatus = "Update successful. WARNING Sophos Could not be restarted!"
+                                    Try
+                                        sLastStatus = "Update successful. Restarting Sophos Service"
+                                        tmpSWSrv.Start()
+                                        tmpSWSrv.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 0, 30))
+                                        sLastStatus = "Update successful."
+                                    Catch
+                                        sLastStatus = "Update successful. WARNING Sophos Could not be restarted!"
+                                        StatusCheck.WaitOne()
+                                        bBusy = False
+                                        StatusCheck.ReleaseMutex()
+                                        SetRegstatus()
+                                        dLastSuccessfulUpdate = dLastUpdate
+                                        Exit Sub
+                                    End Try
+                                Else
+                                    sLastStatus = "Update successful. WARNING Sophos Service NOT running!"
                                     StatusCheck.WaitOne()
                                     bBusy = False
                                     StatusCheck.ReleaseMutex()
-                                    SetRegstatus()
                                     dLastSuccessfulUpdate = dLastUpdate
+                                    SetRegstatus()
                                     Exit Sub
-                                End Try
-                            Else
-                                sLastStatus = "Update successful. WARNING Sophos Service NOT running!"
-                                StatusCheck.WaitOne()
-                                bBusy = False
-                                StatusCheck.ReleaseMutex()
-                                dLastSuccessfulUpdate = dLastUpdate
-                                SetRegstatus()
-                                Exit Sub
-                            End If
+                                End If
+                            End Using
                         Else
                             sLastStatus = "Update successful. The update will be effective the next time this computer is restarted!"
                         End If
@@ -335,7 +336,7 @@ Public Class SophosUpdate
                     End If
 
                     .Close()
-                    Return CInt(sSophosVersion)
+                    Return CInt(Val(sSophosVersion))
                 End With
 
             End If
