@@ -45,6 +45,8 @@ Public Class GuiTests
 
     Private Sub InstalledWithUpdate()
         M.Antivirus("95", "3.72", "AllowUnload=YES")
+        ' As SU reads it when the program starts with the antivirus installed.
+        Machine.Field(GetType(SophosUpdateCls), "bWxInterchkRestart").SetValue(SU, True)
         M.PublishZip("downloads/ide/372_ides.zip", ("one.ide", Now), ("two.ide", Now))
     End Sub
 

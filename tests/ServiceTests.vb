@@ -12,6 +12,8 @@ Public Class ServiceTests
 
     Public Sub New()
         M.Antivirus("95", "3.72", "AllowUnload=YES")
+        ' As the service's SU reads it when the service starts with the antivirus installed.
+        Machine.Field(GetType(SophosUpdateCls), "bWxInterchkRestart").SetValue(Machine.Field(GetType(SophosUpdateService), "SU").GetValue(Nothing), True)
         M.PublishZip("downloads/ide/372_ides.zip", ("one.ide", Now))
     End Sub
 

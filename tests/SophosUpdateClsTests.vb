@@ -40,11 +40,25 @@ Public Class SophosUpdateClsTests
 
     <Fact>
     Public Sub UpdateIDEsWarnsWhenInterCheckCannotBeStopped()
-        Dim SU As SophosUpdateCls = Installed95("NO")
+        ' InterCheck's restart was allowed when the class started, and is no longer.
+        Dim SU As SophosUpdateCls = Installed95("YES")
+        SU.EnableInterChkRestart = False
         SU.UpdateIDEs()
         Assert.Equal("Update successful, Intercheck restart disabled!", SU.LastStatus)
         Assert.Equal("newer.ide", File.ReadAllText(M.Sav("newer.ide")))
         Assert.True(SU.UseAlertIcon)
+        Assert.False(SU.Busy)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateIDEsLeavesInterCheckAloneWhenItsRestartIsNotAllowed()
+        Dim SU As SophosUpdateCls = Installed95("NO")
+        SU.UpdateIDEs()
+        Assert.Equal("Update successful. Effective after reboot.", SU.LastStatus)
+        Assert.Equal(SU.LastUpdate, SU.LastSuccessfulUpdate)
+        ' Nothing newer: it only checks that InterCheck runs.
+        SU.UpdateIDEs()
+        Assert.Equal("No newer update available.", SU.LastStatus)
         Assert.False(SU.Busy)
     End Sub
 

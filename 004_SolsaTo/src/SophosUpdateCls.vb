@@ -392,14 +392,17 @@ Public Class SophosUpdateCls
         End Try
 
         StatusCheck.WaitOne()
-        RegSophosControl = Registry.LocalMachine.CreateSubKey("SOFTWARE\SolsaTo\SophosUpdate")
-        If Not CBool(RegSophosControl.GetValue("Busy", 0)) Then
-            RegSophosControl.SetValue("Busy", 1)
-        Else
-            b = True
-        End If
-        RegSophosControl.Close()
-        StatusCheck.ReleaseMutex()
+        Try
+            RegSophosControl = Registry.LocalMachine.CreateSubKey("SOFTWARE\SolsaTo\SophosUpdate")
+            If Not CBool(RegSophosControl.GetValue("Busy", 0)) Then
+                RegSophosControl.SetValue("Busy", 1)
+            Else
+                b = True
+            End If
+            RegSophosControl.Close()
+        Finally
+            StatusCheck.ReleaseMutex()
+        End Try
 
         ' Update allready in progess.
         If b Then Exit Sub
@@ -656,7 +659,7 @@ Public Class SophosUpdateCls
                 End Try
             End Try
         Else             ' Win95/98/Me/SE
-            If bWxInterchkRestart Or Not bCheckOnly Then
+            If bWxInterchkRestart Or bCheckOnly Then
                 If Not bCheckOnly Then
                     ' Force Intercheck main file to stop.
                     LastStatus = "Trying to stop Intercheck..."
@@ -718,6 +721,7 @@ Public Class SophosUpdateCls
                 End If
             Else
                 UseAlertIcon = True
+                LastSuccessfulUpdate = LastUpdate
                 LastStatus = "Update successful. Effective after reboot."
                 WriteEvent(LastStatus, "Sophos was updated sucessfully. The update will be effective after a reboot! " & sMessage, EventLogEntryType.Error)
                 Return False
@@ -1041,6 +1045,9 @@ Public Class SophosUpdateCls
                         StatusCheck = New System.Threading.Mutex(False)
                         bIsUser = True
                     End Try
+                Else
+                    StatusCheck = New System.Threading.Mutex(False)
+                    bIsUser = True
                 End If
             Else
                 Try
