@@ -74,6 +74,11 @@ Public Class GuiTests
             f.Menu.MenuItems(0).MenuItems(setting.Key).PerformClick()
             Assert.Equal(Not bWas, setting.Value.Invoke())
         Next
+        ' A press on the tray icon leaves the check marks as they are.
+        GetType(frmSophosUpdate).GetMethod("hdlContextMenu", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {Nothing, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        For Each setting In settings
+            Assert.Equal(setting.Value.Invoke(), f.Menu.MenuItems(0).MenuItems(setting.Key).Checked)
+        Next
         Close(f)
         f = Start()
         For Each setting In settings

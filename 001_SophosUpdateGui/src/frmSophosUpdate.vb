@@ -80,8 +80,7 @@ Partial Public Class frmSophosUpdate
 
     ''' <summary>
     ''' Enablement is recomputed on each mouse press on the icon, so a change in SU.IsUser shows on
-    ''' the next menu. The check mark of mnuPopupAtStartUp follows bisUser here, not
-    ''' SU.PopupAtStartUp.
+    ''' the next menu. The check mark of mnuPopupAtStartUp follows SU.PopupAtStartUp.
     ''' </summary>
     Private Sub hdlContextMenu(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles niNotifyIcon.MouseDown
 
@@ -91,7 +90,7 @@ Partial Public Class frmSophosUpdate
         Me.mnuCheckAtStartup.Enabled = Not bisUser
         Me.mnuCheckAtConnect.Enabled = Not bisUser
         Me.mnuCheckEveryHour.Enabled = Not bisUser
-        Me.mnuPopupAtStartUp.Checked = Not bisUser
+        Me.mnuPopupAtStartUp.Checked = SU.PopupAtStartUp
         Me.mnuPopupAtStartUp.Enabled = Not bisUser
         Me.btnUpdate.Visible = Not bisUser
         mnuUpdateNow.Enabled = Not bisUser
@@ -136,7 +135,7 @@ Partial Public Class frmSophosUpdate
             gfabout.ShowDialog()
             If gfabout.ShowWgetHelp Then
                 Try
-                    Shell("winhlp32.exe " & SU.AppRoot & "wget.hlp", AppWinStyle.NormalFocus)
+                    Shell("winhlp32.exe """ & SU.AppRoot & "wget.hlp""", AppWinStyle.NormalFocus)
                 Catch
                     MsgBox("The Wget help file could not opened! " & Err.Description, MsgBoxStyle.Exclamation, "Sophos Update")
                 End Try
@@ -301,7 +300,7 @@ Partial Public Class frmSophosUpdate
 
         ' Links without data are ignored. Process.Start opens the address with the default
         ' handler.
-        If e.Link.LinkData.ToString = "" Then Exit Sub
+        If CStr(e.Link.LinkData) = "" Then Exit Sub
         System.Diagnostics.Process.Start(e.Link.LinkData.ToString)
     End Sub
 
@@ -311,10 +310,11 @@ Partial Public Class frmSophosUpdate
 
     Private Sub mntCheckForUpdates_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mntCheckForUpdates.Click
         Dim SUNewversion As String
-        Dim oldcursor As Cursor
+        Dim oldcursor, checkcursor As Cursor
         SUNewversion = SU.SophosUpdateNewVersionCheck
         oldcursor = Cursor.Current
-        Cursor.Current = New Cursor(GetType(frmSophosUpdate).Assembly.GetManifestResourceStream("SophosUpdateGui.SophosUpdate3.ico"))
+        checkcursor = New Cursor(GetType(frmSophosUpdate).Assembly.GetManifestResourceStream("SophosUpdateGui.SophosUpdate3.ico"))
+        Cursor.Current = checkcursor
         ' An empty result means the support site could not be reached.
         If SUNewversion <> "" Then
             Dim sSUNewversion() As String = SUNewversion.Split(CChar("."))
@@ -327,7 +327,7 @@ Partial Public Class frmSophosUpdate
                     bnew = True
                 ElseIf CInt(sSUNewversion(0)) = CInt(sloclversion(0)) And CInt(sSUNewversion(1)) > CInt(sloclversion(1)) Then
                     bnew = True
-                ElseIf CInt(sSUNewversion(1)) = CInt(sloclversion(1)) And CInt(sSUNewversion(2)) > CInt(sloclversion(2)) Then
+                ElseIf CInt(sSUNewversion(0)) = CInt(sloclversion(0)) And CInt(sSUNewversion(1)) = CInt(sloclversion(1)) And CInt(sSUNewversion(2)) > CInt(sloclversion(2)) Then
                     bnew = True
                 End If
                 If bnew = False Then
@@ -350,6 +350,7 @@ Partial Public Class frmSophosUpdate
             MsgBox("Unable connect to the Sophos Update support site", MsgBoxStyle.Exclamation, "Update checking")
         End If
         Cursor.Current = oldcursor
+        checkcursor.Dispose()
 
     End Sub
 
@@ -360,7 +361,7 @@ Partial Public Class frmSophosUpdate
         SUNewversion = SU.SophosUpdateNewVersionCheck
         ' Skips work when the fetched version equals the one already recorded, so the event is
         ' written once per new version, and when the fetch returned nothing.
-        If (SU.LatestSophosUpdateVersion <> SUNewversion) And (SUNewversion <> "") Then
+        If (SU.LatestSophosUpdateVersion <> SUNewversion.TrimEnd(CChar("."))) And (SUNewversion <> "") Then
             Dim sSUNewversion() As String = SUNewversion.Split(CChar("."))
             Dim sloclversion() As String = Application.ProductVersion.Split(CChar("."))
 
@@ -370,7 +371,7 @@ Partial Public Class frmSophosUpdate
                     bnew = True
                 ElseIf CInt(sSUNewversion(0)) = CInt(sloclversion(0)) And CInt(sSUNewversion(1)) > CInt(sloclversion(1)) Then
                     bnew = True
-                ElseIf CInt(sSUNewversion(1)) = CInt(sloclversion(1)) And CInt(sSUNewversion(2)) > CInt(sloclversion(2)) Then
+                ElseIf CInt(sSUNewversion(0)) = CInt(sloclversion(0)) And CInt(sSUNewversion(1)) = CInt(sloclversion(1)) And CInt(sSUNewversion(2)) > CInt(sloclversion(2)) Then
                     bnew = True
                 End If
                 If bnew Then
