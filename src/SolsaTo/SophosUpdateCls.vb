@@ -224,7 +224,6 @@ Public Class SophosUpdateCls
             Return bReturn
         End Get
         Set(ByVal Value As Boolean)
-            Dim bReturn As Boolean = False
             StatusCheck.WaitOne()
             SetRegVal("Busy", IIf(Value, 1, 0), RegistryHive.LocalMachine)
             StatusCheck.ReleaseMutex()
@@ -469,7 +468,6 @@ Public Class SophosUpdateCls
             End If
 
             If lPID <> 0 Then
-                WGETProcess = New Process()
                 Try
                     WGETProcess = Process.GetProcessById(lPID)
                     WGETProcess.Kill()
@@ -488,10 +486,10 @@ Public Class SophosUpdateCls
                 Exit Try
             End If
 
-            lPID = Shell("""" & sAppRoot & "unzip.exe"" -q """ & sTempDir & "\" & iUpdatedVersion.ToString & "_ides.zip"" -d """ & sTempDir & """", AppWinStyle.Hide, True, 10000)
+            lPID = Shell("""" & sAppRoot & UNZIP & """ -q """ & sTempDir & "\" & iUpdatedVersion.ToString & "_ides.zip"" -d """ & sTempDir & """", AppWinStyle.Hide, True, 10000)
 
             If lPID <> 0 Then
-                Dim UNZIPProcess As New Process()
+                Dim UNZIPProcess As Process
                 Try
                     UNZIPProcess = Process.GetProcessById(lPID)
                     UNZIPProcess.Kill()
@@ -579,12 +577,10 @@ Public Class SophosUpdateCls
 
     Public Function RestartSophos(ByVal iNewIDEs As Integer, ByVal iUpdatedIDEs As Integer, ByVal sNewIDEs As String, ByVal sUpdatedIDEs As String, ByVal bCheckOnly As Boolean, ByVal bNewVersion As Boolean) As Boolean
         Dim sMessage As String
-        Dim oResult As Object
         Dim SophosService As ServiceController
         Dim iReturn As Integer
         Dim bReturn As Boolean
         Dim bRestartNotExecuted As Boolean
-        Dim isActive As Boolean
         Dim scProcesses() As Process
 
         If bNewVersion Then
@@ -751,13 +747,12 @@ Public Class SophosUpdateCls
             End If
         End If
         If iReturn <> 0 Then
-            WGETProcess = New Process()
             Try
                 WGETProcess = Process.GetProcessById(iReturn)
                 WGETProcess.Kill()
             Catch
             End Try
-            Return CStr(0)
+            Return "0"
         End If
 
         If Not System.IO.File.Exists(sVersionFileName & "\ver.txt") Then
@@ -813,7 +808,7 @@ Public Class SophosUpdateCls
 
             If iReturn <> 0 Then
                 ' Download failed => Assume no update available:
-                Dim WGETProcess2 As New Process()
+                Dim WGETProcess2 As Process
                 Try
                     WGETProcess2 = Process.GetProcessById(iReturn)
                     WGETProcess2.Kill()
@@ -838,7 +833,7 @@ Public Class SophosUpdateCls
 
                 iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVirsionCheckFileName & """ http://www.sophos.com/downloads/ide/" & iMaxNewSophosVersion & "_list.txt", AppWinStyle.Hide, True, 30000)
                 If iReturn <> 0 Then
-                    Dim WGETProcess2 As New Process()
+                    Dim WGETProcess2 As Process
                     Try
                         WGETProcess2 = Process.GetProcessById(iReturn)
                         WGETProcess2.Kill()
@@ -906,7 +901,6 @@ Public Class SophosUpdateCls
             End If
 
         Catch errMatch As Exception
-            Dim sError As Object = Err.Description
             Console.WriteLine(Err.Description)
             Try
                 FileClose(iFileNumber1, iFileNumber2)
@@ -959,7 +953,6 @@ Public Class SophosUpdateCls
                 bIsNT = True
             End If
             If oSUKey Is Nothing Then Return False
-            Dim sVersion As String = CStr(oSUKey.GetValue("Version", NOTINSTALLED))
             iInstallrunlen = CInt(oSUKey.GetValue("InstallRunLen", -1))
             oSUKey.Close()
             Return iInstallrunlen >= 0
@@ -971,7 +964,6 @@ Public Class SophosUpdateCls
             Dim sLong As String = ""
             Dim char1 As Char
             Dim sReturn As String
-            sLong = ""
             Dim sSplitVersion As Array = ListToArr(SophosVersion, ".", False)
             If sSplitVersion.Length > 1 Then
                 sLong = sSplitVersion(0) & sSplitVersion(1)
