@@ -46,11 +46,11 @@ Public Class SophosUpdateCls
 
     Public ReadOnly Property IsUser() As Boolean
         Get
-            Static Administrator As Long = 0
-            Administrator = Administrator + 1
+            Static lCheckCount As Long = 0
+            lCheckCount = lCheckCount + 1
             Dim sLastAdministrator As String
             Try
-                sLastAdministrator = Environment.UserName + " " + Administrator.ToString
+                sLastAdministrator = Environment.UserName + " " + lCheckCount.ToString
             Catch
                 sLastAdministrator = "NA"
             End Try
@@ -251,17 +251,16 @@ Public Class SophosUpdateCls
 
     Property RunSystrayAtStartup() As Boolean
         Get
-            Dim sCurtempNow As String = ""
+            Dim sRunEntry As String = ""
             Dim RgkCurrentUserRun As RegistryKey
             Dim bReturn As Boolean = False
             Try
                 RgkCurrentUserRun = Registry.CurrentUser.OpenSubKey _
                     ("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", False)
-                sCurtempNow = CStr(RgkCurrentUserRun.GetValue("SophosUpdate", ""))
-                If sCurtempNow = sGuiPath Then bReturn = True
+                sRunEntry = CStr(RgkCurrentUserRun.GetValue("SophosUpdate", ""))
+                If sRunEntry = sGuiPath Then bReturn = True
                 RgkCurrentUserRun.Close()
-                If sCurtempNow <> "" And Not (sCurtempNow = sGuiPath) Then
-                    RunSystrayAtStartup = True
+                If sRunEntry <> "" And Not (sRunEntry = sGuiPath) Then
                     bReturn = True
                 End If
             Catch
@@ -338,7 +337,7 @@ Public Class SophosUpdateCls
         RegKey.Close()
     End Function
 
-    Property IsTriggered(Optional ByVal bResetTigger As Boolean = True) As Boolean
+    Property IsTriggered(Optional ByVal bResetTrigger As Boolean = True) As Boolean
         Get
             StatusCheck.WaitOne()
             IsTriggered = GetRegVal("TriggerUpdate", 0, RegistryHive.LocalMachine)
@@ -373,7 +372,7 @@ Public Class SophosUpdateCls
         Dim sTempDir As String = System.IO.Path.GetTempPath() + "SophosUpdate"
         Dim NewAUdirinfo As System.IO.DirectoryInfo
         Dim lPID As Integer
-        Dim oResult As Object
+        Dim sSophosPath As String
         Dim fiIDE As System.IO.FileInfo
         Dim bWriteValue As Boolean = False
         Dim RegSophosControl As RegistryKey
@@ -382,7 +381,7 @@ Public Class SophosUpdateCls
         Dim iTotalIDEs As Integer
         Dim sNewIDElist As String
         Dim sUpdatedIDEs As String
-        Dim b As Boolean = False
+        Dim bAlreadyBusy As Boolean = False
         Dim iUpdatedVersion As Integer = 0
 
         Try
@@ -396,7 +395,7 @@ Public Class SophosUpdateCls
             If Not CBool(RegSophosControl.GetValue("Busy", 0)) Then
                 RegSophosControl.SetValue("Busy", 1)
             Else
-                b = True
+                bAlreadyBusy = True
             End If
             RegSophosControl.Close()
         Finally
@@ -404,7 +403,7 @@ Public Class SophosUpdateCls
         End Try
 
         ' Update allready in progess.
-        If b Then Exit Sub
+        If bAlreadyBusy Then Exit Sub
 
         If iUpdatedVersion = 0 Then
             LastStatus = NOTINSTALLED
@@ -503,7 +502,7 @@ Public Class SophosUpdateCls
             System.IO.File.Delete(sTempDir & "\" & iUpdatedVersion.ToString & "_ides.zip")
 
             NewAUdirinfo = New System.IO.DirectoryInfo(sTempDir)
-            oResult = SophosPath
+            sSophosPath = SophosPath
             Dim arrIDEfiles() As System.IO.FileInfo = NewAUdirinfo.GetFiles("*.ide")
 
             ' Remove old files if new ones are available:
@@ -511,7 +510,7 @@ Public Class SophosUpdateCls
                 UpdateAdvice = False
                 Dim olddirinfo As System.IO.DirectoryInfo
                 bWriteValue = True
-                olddirinfo = New System.IO.DirectoryInfo(oResult)
+                olddirinfo = New System.IO.DirectoryInfo(sSophosPath)
                 For Each fiIDE In olddirinfo.GetFiles("*.ide")
                     fiIDE.Delete()
                 Next
@@ -520,10 +519,10 @@ Public Class SophosUpdateCls
             ' Move the files
             For Each fiIDE In arrIDEfiles
                 iTotalIDEs = iTotalIDEs + 1
-                If System.IO.File.Exists(oResult & fiIDE.Name) Then
-                    If fiIDE.LastWriteTime > System.IO.File.GetLastWriteTime(oResult & fiIDE.Name) Then
-                        System.IO.File.Delete(oResult & fiIDE.Name)
-                        fiIDE.MoveTo(oResult & fiIDE.Name)
+                If System.IO.File.Exists(sSophosPath & fiIDE.Name) Then
+                    If fiIDE.LastWriteTime > System.IO.File.GetLastWriteTime(sSophosPath & fiIDE.Name) Then
+                        System.IO.File.Delete(sSophosPath & fiIDE.Name)
+                        fiIDE.MoveTo(sSophosPath & fiIDE.Name)
                         iUpdatedIDEs = iUpdatedIDEs + 1
                         If sUpdatedIDEs <> "" Then sUpdatedIDEs = sUpdatedIDEs & ", "
                         sUpdatedIDEs = sUpdatedIDEs & fiIDE.Name
@@ -531,7 +530,7 @@ Public Class SophosUpdateCls
                         fiIDE.Delete()
                     End If
                 Else
-                    fiIDE.MoveTo(oResult & fiIDE.Name)
+                    fiIDE.MoveTo(sSophosPath & fiIDE.Name)
                     iNewIDEs = iNewIDEs + 1
                     If sNewIDElist <> "" Then sNewIDElist = sNewIDElist & ", "
                     sNewIDElist = sNewIDElist & fiIDE.Name
@@ -729,21 +728,21 @@ Public Class SophosUpdateCls
 
     Public Function SophosUpdateNewVersionCheck() As String
         Dim iReturn As Integer
-        Dim sVersionFileName As String
+        Dim sVersionDir As String
         Dim WGETProcess As Process
 
-        sVersionFileName = IO.Path.GetTempPath() + "SophosUpdate"
+        sVersionDir = IO.Path.GetTempPath() + "SophosUpdate"
 
         Try
-            IO.File.Delete(sVersionFileName & "\ver.txt")
+            IO.File.Delete(sVersionDir & "\ver.txt")
         Catch
         End Try
 
-        iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionFileName & """ http://updates.example/sophosupdate/ver.txt", AppWinStyle.Hide, True, 30000)
-        If iReturn = 0 And Not System.IO.File.Exists(sVersionFileName & "\ver.txt") Then
+        iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionDir & """ http://updates.example/sophosupdate/ver.txt", AppWinStyle.Hide, True, 30000)
+        If iReturn = 0 And Not System.IO.File.Exists(sVersionDir & "\ver.txt") Then
             If Not Environ("http_proxy") = "" Then
                 bUseProxy = Not bUseProxy
-                iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionFileName & """ http://updates.example/sophosupdate/ver.txt", AppWinStyle.Hide, True, 360000)
+                iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionDir & """ http://updates.example/sophosupdate/ver.txt", AppWinStyle.Hide, True, 360000)
             End If
         End If
         If iReturn <> 0 Then
@@ -755,19 +754,19 @@ Public Class SophosUpdateCls
             Return "0"
         End If
 
-        If Not System.IO.File.Exists(sVersionFileName & "\ver.txt") Then
+        If Not System.IO.File.Exists(sVersionDir & "\ver.txt") Then
             Return ""
         End If
 
         Dim iVersionFileNumber As Integer
         Dim sSophosUpdateVersion As String
         iVersionFileNumber = FreeFile()
-        FileOpen(iVersionFileNumber, sVersionFileName & "\ver.txt", OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
+        FileOpen(iVersionFileNumber, sVersionDir & "\ver.txt", OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
         sSophosUpdateVersion = LineInput(iVersionFileNumber)
         FileClose(iVersionFileNumber)
 
         Try
-            System.IO.File.Delete(sVersionFileName & "\ver.txt")
+            System.IO.File.Delete(sVersionDir & "\ver.txt")
         Catch
         End Try
 
@@ -775,7 +774,7 @@ Public Class SophosUpdateCls
     End Function
 
     Public Function NewerVersionAvailable() As Integer
-        Dim sVirsionCheckFileName As String = System.IO.Path.GetTempPath() + "SophosUpdate"
+        Dim sVersionCheckDir As String = System.IO.Path.GetTempPath() + "SophosUpdate"
         Dim iSophosUpdateVersion As Integer
         Dim iMaxNewSophosVersion As Integer
         Dim bMaxSophosVersionfound As Boolean
@@ -788,20 +787,20 @@ Public Class SophosUpdateCls
 
             If iMaxNewSophosVersion = 0 Then Return 0
 
-            If Not System.IO.Directory.Exists(sVirsionCheckFileName) Then
-                System.IO.Directory.CreateDirectory(sVirsionCheckFileName)
+            If Not System.IO.Directory.Exists(sVersionCheckDir) Then
+                System.IO.Directory.CreateDirectory(sVersionCheckDir)
             End If
 
             Try
-                System.IO.File.Delete(sVirsionCheckFileName & "\web_list.txt")
+                System.IO.File.Delete(sVersionCheckDir & "\web_list.txt")
             Catch
             End Try
 
-            iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVirsionCheckFileName & """ http://www.sophos.com/downloads/ide/web_list.txt", AppWinStyle.Hide, True, 30000)
-            If iReturn = 0 And Not IO.File.Exists(sVirsionCheckFileName & "\web_list.txt") Then
+            iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionCheckDir & """ http://www.sophos.com/downloads/ide/web_list.txt", AppWinStyle.Hide, True, 30000)
+            If iReturn = 0 And Not IO.File.Exists(sVersionCheckDir & "\web_list.txt") Then
                 If Not Environ("http_proxy") = "" Then
                     bUseProxy = Not bUseProxy
-                    iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVirsionCheckFileName & """ http://www.sophos.com/downloads/ide/web_list.txt", AppWinStyle.Hide, True, 30000)
+                    iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionCheckDir & """ http://www.sophos.com/downloads/ide/web_list.txt", AppWinStyle.Hide, True, 30000)
                 End If
             End If
 
@@ -817,7 +816,7 @@ Public Class SophosUpdateCls
                 Return 0
             End If
 
-            If Not IO.File.Exists(sVirsionCheckFileName & "\web_list.txt") Then
+            If Not IO.File.Exists(sVersionCheckDir & "\web_list.txt") Then
                 ' Assume no newer version available:
                 Return 0
             End If
@@ -827,11 +826,11 @@ Public Class SophosUpdateCls
                 iMaxNewSophosVersion = iMaxNewSophosVersion + 1
 
                 Try
-                    System.IO.File.Delete(sVirsionCheckFileName & "\" & iMaxNewSophosVersion.ToString & "_list.txt")
+                    System.IO.File.Delete(sVersionCheckDir & "\" & iMaxNewSophosVersion.ToString & "_list.txt")
                 Catch
                 End Try
 
-                iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVirsionCheckFileName & """ http://www.sophos.com/downloads/ide/" & iMaxNewSophosVersion & "_list.txt", AppWinStyle.Hide, True, 30000)
+                iReturn = Shell("""" & sAppRoot & WGET & """ " + IIf(bUseProxy, "-Y on", "-Y off") + " -P""" & sVersionCheckDir & """ http://www.sophos.com/downloads/ide/" & iMaxNewSophosVersion & "_list.txt", AppWinStyle.Hide, True, 30000)
                 If iReturn <> 0 Then
                     Dim WGETProcess2 As Process
                     Try
@@ -842,10 +841,10 @@ Public Class SophosUpdateCls
                     Return 0
                 End If
 
-                If IO.File.Exists(sVirsionCheckFileName & "\" & iMaxNewSophosVersion.ToString & "_list.txt") = False Then
+                If IO.File.Exists(sVersionCheckDir & "\" & iMaxNewSophosVersion.ToString & "_list.txt") = False Then
                     bMaxSophosVersionfound = True
                 Else
-                    If FilesEqual(sVirsionCheckFileName & "\web_list.txt", sVirsionCheckFileName & "\" & iMaxNewSophosVersion.ToString & "_list.txt") Then
+                    If FilesEqual(sVersionCheckDir & "\web_list.txt", sVersionCheckDir & "\" & iMaxNewSophosVersion.ToString & "_list.txt") Then
                         iSophosUpdateVersion = iMaxNewSophosVersion
                         bMaxSophosVersionfound = True
                     Else
@@ -854,7 +853,7 @@ Public Class SophosUpdateCls
                         End If
                     End If
                     Try
-                        System.IO.File.Delete(sVirsionCheckFileName & "\" & iMaxNewSophosVersion.ToString & "_list.txt")
+                        System.IO.File.Delete(sVersionCheckDir & "\" & iMaxNewSophosVersion.ToString & "_list.txt")
                     Catch
                     End Try
                 End If
@@ -862,7 +861,7 @@ Public Class SophosUpdateCls
             Loop Until bMaxSophosVersionfound
 
             Try
-                System.IO.File.Delete(sVirsionCheckFileName & "\web_list.txt")
+                System.IO.File.Delete(sVersionCheckDir & "\web_list.txt")
             Catch
             End Try
 
@@ -1127,14 +1126,14 @@ Public Class SophosUpdateCls
         End Set
     End Property
 
-    Private Function ReadIniStr(ByVal File As String, ByVal Section As String, ByVal Parameter As String, ByVal Default_Renamed As String) As String
+    Private Function ReadIniStr(ByVal File As String, ByVal Section As String, ByVal Parameter As String, ByVal DefaultValue As String) As String
         Dim strResult As String
         Dim sDummy As String = Space(256)
         Dim iLen As Integer
         If File = "" Then
-            iLen = GetProfileString(Section, Parameter, Default_Renamed, sDummy, Len(sDummy))
+            iLen = GetProfileString(Section, Parameter, DefaultValue, sDummy, Len(sDummy))
         Else
-            iLen = GetPrivateProfileString(Section, Parameter, Default_Renamed, sDummy, Len(sDummy), File)
+            iLen = GetPrivateProfileString(Section, Parameter, DefaultValue, sDummy, Len(sDummy), File)
         End If
         strResult = Left(sDummy, iLen)
         Return strResult
