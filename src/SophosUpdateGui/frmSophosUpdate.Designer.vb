@@ -46,7 +46,7 @@ Partial Public Class frmSophosUpdate
     Friend WithEvents mnuHelp As System.Windows.Forms.MenuItem
     Friend WithEvents mnuSupport As System.Windows.Forms.MenuItem
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents mntCheckForUpdates As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuCheckForUpdates As System.Windows.Forms.MenuItem
     Friend WithEvents lVersion As System.Windows.Forms.Label
 
     'NOTE: The following procedure is required by the Windows Form Designer
@@ -86,7 +86,7 @@ Partial Public Class frmSophosUpdate
         Me.mnuHelp = New System.Windows.Forms.MenuItem
         Me.mnuAbout = New System.Windows.Forms.MenuItem
         Me.mnuSupport = New System.Windows.Forms.MenuItem
-        Me.mntCheckForUpdates = New System.Windows.Forms.MenuItem
+        Me.mnuCheckForUpdates = New System.Windows.Forms.MenuItem
         Me.lStatusText = New System.Windows.Forms.Label
         Me.lNewVersion = New System.Windows.Forms.LinkLabel
         Me.SuspendLayout()
@@ -299,7 +299,7 @@ Partial Public Class frmSophosUpdate
         'mnuHelp
         '
         Me.mnuHelp.Index = 2
-        Me.mnuHelp.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuAbout, Me.mnuSupport, Me.mntCheckForUpdates})
+        Me.mnuHelp.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuAbout, Me.mnuSupport, Me.mnuCheckForUpdates})
         Me.mnuHelp.Text = "Help"
         '
         'mnuAbout
@@ -312,10 +312,10 @@ Partial Public Class frmSophosUpdate
         Me.mnuSupport.Index = 1
         Me.mnuSupport.Text = "&Internet support page"
         '
-        'mntCheckForUpdates
+        'mnuCheckForUpdates
         '
-        Me.mntCheckForUpdates.Index = 2
-        Me.mntCheckForUpdates.Text = "&Check for updates of Sophos Update"
+        Me.mnuCheckForUpdates.Index = 2
+        Me.mnuCheckForUpdates.Text = "&Check for updates of Sophos Update"
         '
         'lStatusText
         '

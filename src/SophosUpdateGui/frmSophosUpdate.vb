@@ -7,7 +7,7 @@ Partial Public Class frmSophosUpdate
 
     Dim thrUpdate As Thread
     Dim thrVersionCheck As Thread
-    Dim thrVersionCheck2 As Thread
+    Dim thrSUVersionCheck As Thread
     Dim mtSUform As Mutex
     Dim dLastVersionCheck As Date
     Dim dLastSUVersionCheck As Date
@@ -47,7 +47,6 @@ Partial Public Class frmSophosUpdate
         niNotifyIcon.Icon = mSearchIcon
         niNotifyIcon.Visible = True
 
-        ' Bound 4 gives five slots, indices 0 to 4.
         Dim mnuItems(4) As MenuItem
         mnuItems(0) = New MenuItem("Exit", New EventHandler(AddressOf Me.hdlExit))
         mnuItems(1) = New MenuItem("-")
@@ -69,8 +68,7 @@ Partial Public Class frmSophosUpdate
         niNotifyIcon.ContextMenu = popup
         ' Shell version 5 and later accept longer tray tooltips (128 characters with the
         ' terminating null, older shells 64).
-        Dim icond As Integer = niNotifyIcon.ShellVersion
-        If icond >= 5 Then
+        If niNotifyIcon.ShellVersion >= 5 Then
             MaxTooltipLen = 127
         Else
             MaxTooltipLen = 63
@@ -158,9 +156,9 @@ Partial Public Class frmSophosUpdate
             thrVersionCheck.Abort()
             thrVersionCheck.Join()
         End If
-        If Not thrVersionCheck2 Is Nothing AndAlso thrVersionCheck2.ThreadState <> System.Threading.ThreadState.Aborted Then
-            thrVersionCheck2.Abort()
-            thrVersionCheck2.Join()
+        If Not thrSUVersionCheck Is Nothing AndAlso thrSUVersionCheck.ThreadState <> System.Threading.ThreadState.Aborted Then
+            thrSUVersionCheck.Abort()
+            thrSUVersionCheck.Join()
         End If
         ' Hiding first matters: the Closing handler cancels the close while the form is visible.
         Me.Hide()
@@ -197,11 +195,11 @@ Partial Public Class frmSophosUpdate
     Private Shared iInitializing As Integer = 10
     Private Shared bInitializing As Boolean = True
     Private Shared MaxTooltipLen As Integer = 63
-    Private Shared iPrevUnits As Integer
+    Private Shared iPrevHour As Integer
     Private Shared iPrevMin As Integer
     Private Shared iMinTrig As Integer
     Private Shared iMin As Integer
-    Private Shared iUnits As Integer
+    Private Shared iHour As Integer
     Private Shared sLastIP As String
 
     <STAThread()> _
@@ -268,16 +266,16 @@ Partial Public Class frmSophosUpdate
     End Sub
 
     Public Function AlreadyRunning() As Boolean
-        Dim sMaj As String
+        Dim sUserName As String
         Try
-            sMaj = Environment.UserName
+            sUserName = Environment.UserName
         Catch
-            sMaj = "NA"
+            sUserName = "NA"
         End Try
         Try
             ' One mutex per user name, so each user can run one instance. If the name cannot be
             ' read, all such users share "NA". Any failure here counts as already running.
-            mtSUform = New Mutex(False, "SophosUpdateGUI" & sMaj)
+            mtSUform = New Mutex(False, "SophosUpdateGUI" & sUserName)
         Catch
             Return True
         End Try
@@ -308,7 +306,7 @@ Partial Public Class frmSophosUpdate
         System.Diagnostics.Process.Start("http://www.support.example/sophosupdate")
     End Sub
 
-    Private Sub mntCheckForUpdates_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mntCheckForUpdates.Click
+    Private Sub mnuCheckForUpdates_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuCheckForUpdates.Click
         Dim SUNewversion As String
         Dim oldcursor, checkcursor As Cursor
         SUNewversion = SU.SophosUpdateNewVersionCheck
@@ -439,7 +437,7 @@ Partial Public Class frmSophosUpdate
                 sLastIP = SU.IPAddress
                 iMinTrig = Now.Minute
                 iPrevMin = Now.Minute
-                iPrevUnits = Now.Hour
+                iPrevHour = Now.Hour
                 If SU.CheckAtStartup And Not bUseService Then StartUpdate()
             End If
         End If
@@ -494,8 +492,8 @@ Partial Public Class frmSophosUpdate
         ' Sophos Update's own version, once a day.
         If dLastSUVersionCheck <> Now.Date And SU.LastSUVersionCheck <> Now.Date Then
             dLastSUVersionCheck = Now.Date
-            thrVersionCheck2 = New Thread(AddressOf DoSUVersionCheck)
-            thrVersionCheck2.Start()
+            thrSUVersionCheck = New Thread(AddressOf DoSUVersionCheck)
+            thrSUVersionCheck.Start()
         End If
         ' Without the service, the checks below are the program's own.
         If bUseService Then Exit Sub
@@ -509,10 +507,10 @@ Partial Public Class frmSophosUpdate
 
         ' Every hour at minute iMinTrig.
         iMin = Now.Minute
-        iUnits = Now.Hour
-        If SU.CheckEveryHour And iMin = iMinTrig And (iMin <> iPrevMin Or iUnits <> iPrevUnits) Then StartUpdate()
+        iHour = Now.Hour
+        If SU.CheckEveryHour And iMin = iMinTrig And (iMin <> iPrevMin Or iHour <> iPrevHour) Then StartUpdate()
         iPrevMin = iMin
-        iPrevUnits = iUnits
+        iPrevHour = iHour
 
         ' A newer Sophos version, once a day.
         If dLastVersionCheck <> Now.Date And SU.LastVersionCheck <> Now.Date Then

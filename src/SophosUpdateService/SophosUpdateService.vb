@@ -65,7 +65,7 @@ Partial Public Class SophosUpdateService
         MyBase.Dispose(disposing)
     End Sub
 
-    Shared iPrevUnits, iPrevMin, iMinTrig As Integer
+    Shared iPrevHour, iPrevMin, iMinTrig As Integer
     Shared sLastIP As String
     Shared dLastVersionCheck As DateTime
     Protected Overrides Sub OnStart(ByVal args() As String)
@@ -81,7 +81,7 @@ Partial Public Class SophosUpdateService
         If Not SU.AppRoot.EndsWith("\") Then SU.AppRoot &= "\"
         iMinTrig = Now.Minute
         iPrevMin = Now.Minute
-        iPrevUnits = Now.Hour
+        iPrevHour = Now.Hour
         ' This update can begin before the trigger timer is enabled.
         If SU.CheckAtStartup Then StartUpdate()
         tmrCheckTrigger.Interval = 1000
@@ -126,9 +126,9 @@ Partial Public Class SophosUpdateService
         End If
 
         ' Every hour at minute iMinTrig.
-        If SU.CheckEveryHour And Now.Minute = iMinTrig And (Now.Minute <> iPrevMin Or Now.Hour <> iPrevUnits) Then StartUpdate()
+        If SU.CheckEveryHour And Now.Minute = iMinTrig And (Now.Minute <> iPrevMin Or Now.Hour <> iPrevHour) Then StartUpdate()
         iPrevMin = Now.Minute
-        iPrevUnits = Now.Hour
+        iPrevHour = Now.Hour
 
         ' A newer Sophos version, once a day.
         If dLastVersionCheck <> Now.Date Then
