@@ -158,21 +158,20 @@ Public Class SophosUpdate
         Dim FileInfo As FileInfo
         Dim tmpProc As Process
         Dim SophosVersion As Integer = Me.SophosVersion
-        Dim DownloadVersion As String = CStr(SophosVersion)
         Dim INewer As Integer
         Dim ITotal As Integer
-        Dim NewFiles As Boolean = False
+        Dim bAlreadyBusy As Boolean = False
 
         'Prechecks
         StatusCheck.WaitOne()
         If Not bBusy Then
             bBusy = True
         Else
-            NewFiles = True
+            bAlreadyBusy = True
         End If
         StatusCheck.ReleaseMutex()
 
-        If (NewFiles) Then Exit Sub
+        If (bAlreadyBusy) Then Exit Sub
 
         If SophosVersion = 0 Then
             sLastStatus = NOTINSTALLED
@@ -200,9 +199,8 @@ Public Class SophosUpdate
             DirInfo = New DirectoryInfo(MyDir)
 
             'download
-            DID = Shell("""" & sAppRoot & "wget.exe"" -P""" & MyDir & """ http://www.sophos.com/downloads/ide/" & sSophosVersion & "_ides.zip", AppWinStyle.Hide, True, 30000)
+            DID = Shell("""" & sAppRoot & WGET & """ -P""" & MyDir & """ http://www.sophos.com/downloads/ide/" & sSophosVersion & "_ides.zip", AppWinStyle.Hide, True, 30000)
             If DID <> 0 Then ' Sophos ide's wernt found!
-                tmpProc = New Process
                 Try
                     tmpProc = Process.GetProcessById(DID)
                     tmpProc.Kill()
@@ -211,9 +209,8 @@ Public Class SophosUpdate
                 sLastStatus = "Download failed. Update not available."
 
             Else
-                did2 = Shell("""" & sAppRoot & "unzip.exe"" -q """ & MyDir & "\" & sSophosVersion & "_ides.zip"" -d """ & MyDir & """", AppWinStyle.Hide, True, 10000)
+                did2 = Shell("""" & sAppRoot & UNZIP & """ -q """ & MyDir & "\" & sSophosVersion & "_ides.zip"" -d """ & MyDir & """", AppWinStyle.Hide, True, 10000)
                 If did2 <> 0 Then ' unzip didnt decompress it
-                    tmpProc = New Process
                     Try
                         tmpProc = Process.GetProcessById(did2)
                         tmpProc.Kill()
@@ -328,7 +325,7 @@ Public Class SophosUpdate
                     sSophosVersion = ""
                     If sTMP <> "" Then
                         For Each sChar In sTMP
-                            If Char.IsDigit(sChar) And sChar <> "." Then
+                            If Char.IsDigit(sChar) Then
                                 sSophosVersion &= sChar
 
                             End If
